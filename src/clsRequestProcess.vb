@@ -368,7 +368,7 @@ Public Class clsRequestProcess
                     sql = "UspGetPendingRequest"
                 End Try
             Else
-                sql = "UspGetPendingRequest" & iRequestId
+                sql = "UspGetPendingRequest @RequestId =" & iRequestId
             End If
             Dim consqlstr = New SqlConnection(CommonLib.clsStaticParameter.DbConnectionStringMain)
             rsds = objDal.GetDataSetBySqlQueryTimer(sql, "tblRequest", consqlstr)
