@@ -1,7 +1,6 @@
 ''' <summary>
 ''' The start. With no argument it runs the polling service until the process is stopped; with a
-''' request id it processes that request on a thread of its own, since ProcessRequest ends its
-''' thread with Thread.Abort, and exits.
+''' request id it processes that request and exits.
 ''' </summary>
 Public Module Program
     Public Sub Main(ByVal args() As String)
@@ -10,9 +9,7 @@ Public Module Program
             objRequestProcess.ProcessStart()
             Thread.Sleep(Timeout.Infinite)
         Else
-            Dim thrdWeb As New Thread(Sub() objRequestProcess.ProcessStartWeb(CInt(args(0))))
-            thrdWeb.Start()
-            thrdWeb.Join()
+            objRequestProcess.ProcessStartWeb(CInt(args(0)))
         End If
     End Sub
 End Module

@@ -5,7 +5,7 @@
 ' shared static fields, then starts a timer that calls ProcessRun on every tick. ProcessStartWeb
 ' loads the same credentials plus the FGBSNG and CVL sets, then runs ProcessRunWeb once for a
 ' single request id. ProcessRun starts one thread per group, while ProcessRunWeb handles the
-' groups one after another on the caller's thread. The sql and objDal fields are shared by both
+' groups one after another, each on a thread it waits for. The sql and objDal fields are shared by both
 ' run methods and are rewritten at the start of each run.
 Imports FundwareIntegration
 Imports FGBSNGT24Integration
@@ -378,9 +378,11 @@ Public Class clsRequestProcess
                 For index As Integer = 0 To rsds.Tables(1).Rows.Count - 1 Step +1
                     dvGet = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom") & "'", "ID", DataViewRowState.CurrentRows)
                     tblget = dvGet.ToTable()
-                    ' Called directly rather than on a new thread, so each group finishes before
-                    ' the next one starts.
-                    ProcessRequest(tblget)
+                    ' ProcessRequest aborts the thread it runs on, so each group gets a thread of
+                    ' its own, and Join lets it finish before the next one starts.
+                    Dim thrdGroup As New Thread(AddressOf ProcessRequest)
+                    thrdGroup.Start(tblget)
+                    thrdGroup.Join()
                 Next
             Else
                 WriteLogFilethrd("Middleware Service : ProcessstStart()", rsds.Tables(0).Rows(0)("ErrorNumber"), "", rsds.Tables(0).Rows(0)("ErrorMessage"), "", "", "")

@@ -35,6 +35,8 @@ Public Class JobTests
         FGBSNGT24Integration.clsStaticParameterT24FGBSNG.passwordT24 = ""
         CaptureOutput()
         ProcessRequest.Program.Main({intAsked.ToString()})
+        ' The request runs on a thread of its own: the caller's thread is not aborted.
+        Assert.DoesNotContain("Thread was being aborted", Output())
         Assert.Contains("T24Integration: request " & intAsked & " answered <Response Connector=""T24Integration"" RequestId=""" & intAsked & """ InterfaceMode=""2"" UserName=""t24user""><Param>sec</Param><Param>prim</Param><r />", Output())
         Assert.DoesNotContain("request " & intOther & " ", Output())
         Assert.Equal("cvluser", CVLIntegration.clsCVLStaticParameters.userName)
