@@ -5,8 +5,9 @@
 ' shared static fields, then starts a timer that calls ProcessRun on every tick. ProcessStartWeb
 ' loads the same credentials plus the FGBSNG and CVL sets, then runs ProcessRunWeb once for a
 ' single request id. ProcessRun starts one thread per group, while ProcessRunWeb handles the
-' groups one after another, each on a thread it waits for. The sql and objDal fields are shared by both
-' run methods and are rewritten at the start of each run.
+' groups one after another, each on a thread it waits for. Each run builds its procedure call in
+' a local sql; the objDal field is shared by both run methods and is rewritten at the start of
+' each run.
 Imports FundwareIntegration
 Imports FGBSNGT24Integration
 Imports T24Integration
@@ -45,9 +46,8 @@ Public Class clsRequestProcess
     End Enum
 
     ''' <summary>
-    ''' Holds the text of the procedure call built by ProcessRun or ProcessRunWeb. Because it is an
-    ''' instance field, every timer tick and web call on this instance writes to it, and each run
-    ''' rebuilds it before querying.
+    ''' Not read: ProcessRun and ProcessRunWeb each build their procedure call in a local sql, so
+    ''' overlapping timer ticks and web calls do not overwrite each other's query.
     ''' </summary>
     Dim sql As String
     ''' <summary>
@@ -202,6 +202,7 @@ Public Class clsRequestProcess
     ''' and False after logging any exception.
     ''' </summary>
     Private Function ProcessRun()
+        Dim sql As String
         Dim rsds As New DataSet()
         Dim rsdsSub As New DataSet()
         Dim tblget As DataTable
@@ -288,7 +289,7 @@ Public Class clsRequestProcess
                                 ' equals this group's value, sorted by ID. ToTable copies them
                                 ' into a new DataTable, so each thread gets its own table rather
                                 ' than a view on the shared one.
-                                dv1 = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom") & "'", "ID", DataViewRowState.CurrentRows)
+                                dv1 = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom").ToString.Replace("'", "''") & "'", "ID", DataViewRowState.CurrentRows)
                                 tblget1 = dv1.ToTable()
                                 WriteLogFilethrd("ProcessRun", "b4 ProcessRequest thread ", "", " b4 ProcessRequest thread Source : ", "", "", "")
                                 ' Thread(AddressOf ProcessRequest) binds to the parameterized
@@ -315,7 +316,7 @@ Public Class clsRequestProcess
                     rsds = objDal.GetDataSetBySqlQueryTimer(sql, "tblRequest", custSubIntConSqlW)
                     If rsds.Tables.Count > 1 Then
                         For index As Integer = 0 To rsds.Tables(1).Rows.Count - 1 Step +1
-                            dvGet = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom") & "'", "ID", DataViewRowState.CurrentRows)
+                            dvGet = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom").ToString.Replace("'", "''") & "'", "ID", DataViewRowState.CurrentRows)
                             tblget = dvGet.ToTable()
                             WriteLogFilethrd("ProcessRun", "b4 ProcessRequest thread ", "", " b4 ProcessRequest thread Source : ", "", "", "")
                             Dim SheduleReportThread As System.Threading.Thread = New System.Threading.Thread(AddressOf ProcessRequest)
@@ -334,7 +335,7 @@ Public Class clsRequestProcess
                 rsds = objDal.GetDataSetBySqlQueryTimer(sql, "tblRequest", consqlstr)
                 If rsds.Tables.Count > 1 Then
                     For index As Integer = 0 To rsds.Tables(1).Rows.Count - 1 Step +1
-                        dvGet = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom") & "'", "ID", DataViewRowState.CurrentRows)
+                        dvGet = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom").ToString.Replace("'", "''") & "'", "ID", DataViewRowState.CurrentRows)
                         tblget = dvGet.ToTable()
                         WriteLogFilethrd("ProcessRun", "b4 ProcessRequest thread ", "", " b4 ProcessRequest thread Source : ", "", "", "")
                         Dim SheduleReportThread As System.Threading.Thread = New System.Threading.Thread(AddressOf ProcessRequest)
@@ -356,6 +357,7 @@ Public Class clsRequestProcess
     End Function
     Private Function ProcessRunWeb(ByVal iRequestId As Integer)
 
+        Dim sql As String
         Dim rsds As New DataSet()
         Dim tblget As DataTable
         Dim dvGet As DataView
@@ -365,7 +367,7 @@ Public Class clsRequestProcess
                 Try
                     sql = "UspGetPendingRequest  @CoreBankCompatibilityMode=" & Convert.ToInt16(ConfigurationManager.AppSettings("CoreBankCompatibilityMode")) & ",@RequestId =" & iRequestId
                 Catch ex As Exception
-                    sql = "UspGetPendingRequest"
+                    sql = "UspGetPendingRequest @RequestId =" & iRequestId
                 End Try
             Else
                 sql = "UspGetPendingRequest @RequestId =" & iRequestId
@@ -376,7 +378,7 @@ Public Class clsRequestProcess
             ' and a single table means an error row.
             If rsds.Tables.Count > 1 Then
                 For index As Integer = 0 To rsds.Tables(1).Rows.Count - 1 Step +1
-                    dvGet = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom") & "'", "ID", DataViewRowState.CurrentRows)
+                    dvGet = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom").ToString.Replace("'", "''") & "'", "ID", DataViewRowState.CurrentRows)
                     tblget = dvGet.ToTable()
                     ' ProcessRequest aborts the thread it runs on, so each group gets a thread of
                     ' its own, and Join lets it finish before the next one starts.
