@@ -46,11 +46,6 @@ Public Class clsRequestProcess
     End Enum
 
     ''' <summary>
-    ''' Not read: ProcessRun and ProcessRunWeb each build their procedure call in a local sql, so
-    ''' overlapping timer ticks and web calls do not overwrite each other's query.
-    ''' </summary>
-    Dim sql As String
-    ''' <summary>
     ''' Data-access helper. Each run method assigns a fresh instance before its first query.
     ''' </summary>
     Dim objDal As CommonLib.NewDal
