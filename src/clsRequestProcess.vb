@@ -400,7 +400,7 @@ Public Class clsRequestProcess
     Private Sub ProcessRequest(ByVal tblRequestList As DataTable)
         Dim iInterfaceMode As Integer
         Dim intRequestId As Integer
-        Dim iIntegrtion_Type As Integer
+        Dim iIntegrationType As Integer
         Dim strPrimaryIdentifierParam As String
         Dim strCoreBankingSecureParam As String
         '*********************************
@@ -414,37 +414,37 @@ Public Class clsRequestProcess
                 XMLAppSettings.LoadXml(Convert.ToString(tblRequestList.Rows(rwCounter)("Request_XML")))
                 intRequestId = Convert.ToInt32(tblRequestList.Rows(rwCounter)("ID"))
                 iInterfaceMode = Convert.ToInt32(tblRequestList.Rows(rwCounter)("Interface_Mode"))
-                iIntegrtion_Type = Convert.ToInt32(tblRequestList.Rows(rwCounter)("Integration_Type"))
+                iIntegrationType = Convert.ToInt32(tblRequestList.Rows(rwCounter)("Integration_Type"))
                 ' Handled Integration_Type values are 1, 3, 4, 6, 7, 9, 10 and 13. Each creates a
                 ' new connector object per row.
-                If iIntegrtion_Type = 1 Then
+                If iIntegrationType = 1 Then
                     Dim objclsXMLtransformation As New NBOIntegrationLib.clsXMLtransformation
                     xmlTransformed = objclsXMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
-                ElseIf iIntegrtion_Type = 3 Then
+                ElseIf iIntegrationType = 3 Then
                     strCoreBankingSecureParam = Convert.ToString(tblRequestList.Rows(rwCounter)("CoreBankingSecureParam"))
                     strPrimaryIdentifierParam = Convert.ToString(tblRequestList.Rows(rwCounter)("PrimaryIdentifierParam"))
                     Dim objclsT24XMLtransformation As New T24Integration.clsT24XMLtransformation
                     xmlTransformed = objclsT24XMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId, strCoreBankingSecureParam, strPrimaryIdentifierParam)
-                ElseIf iIntegrtion_Type = 4 Then
+                ElseIf iIntegrationType = 4 Then
                     Dim objclsFundwareIntegration As New clsFundwareIntegration
                     xmlTransformed = objclsFundwareIntegration.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
-                ElseIf iIntegrtion_Type = 6 Then
+                ElseIf iIntegrationType = 6 Then
                     WriteLogFilethrd("ProcessRequest", "b4 clsFinacleXMLtransformation", iInterfaceMode.ToString, " b4 clsFinacleXMLtransformation : " + iInterfaceMode.ToString(), "", "", "")
                     strPrimaryIdentifierParam = Convert.ToString(tblRequestList.Rows(rwCounter)("PrimaryIdentifierParam"))
                     Dim objclsFinacleXMLtransformation As New clsFinacleXMLtransformation
                     xmlTransformed = objclsFinacleXMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId, strPrimaryIdentifierParam)
-                ElseIf iIntegrtion_Type = 7 Then
+                ElseIf iIntegrationType = 7 Then
                     Dim objclsFinnacleWSXMLtransformation As New clsFinnacleWSXMLtransformation
                     xmlTransformed = objclsFinnacleWSXMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
-                ElseIf iIntegrtion_Type = 9 Then
+                ElseIf iIntegrationType = 9 Then
                     Dim objclsXMLtransformation As New NBOAMCIntegration.clsXMLtransformation
                     xmlTransformed = objclsXMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
-                ElseIf iIntegrtion_Type = 10 Then
+                ElseIf iIntegrationType = 10 Then
                     strCoreBankingSecureParam = Convert.ToString(tblRequestList.Rows(rwCounter)("CoreBankingSecureParam"))
                     strPrimaryIdentifierParam = Convert.ToString(tblRequestList.Rows(rwCounter)("PrimaryIdentifierParam"))
                     Dim objclsXMLtransformationMilesPOC As New clsXMLtransformationMilesPOC
                     xmlTransformed = objclsXMLtransformationMilesPOC.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId, strCoreBankingSecureParam, strPrimaryIdentifierParam)
-                ElseIf iIntegrtion_Type = 13 Then
+                ElseIf iIntegrationType = 13 Then
                     Dim objclsSBIXMLtransformation As New SBIIntegration.clsXMLtransformation
                     xmlTransformed = objclsSBIXMLtransformation.RequestXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
                 Else
