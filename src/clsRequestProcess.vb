@@ -404,14 +404,14 @@ Public Class clsRequestProcess
         Dim strPrimaryIdentifierParam As String
         Dim strCoreBankingSecureParam As String
         '*********************************
-        Dim XMLAppSettings As New XmlDocument
+        Dim xmlRequest As New XmlDocument
         Dim xmlTransformed As New XmlDocument
         Try
             WriteLogFilethrd("ProcessRequest", "b4 tblRequestList.Rows.Count", "", " b4 tblRequestList.Rows.Count : " + tblRequestList.Rows.Count.ToString(), "", "", "")
             For rwCounter As Integer = 0 To tblRequestList.Rows.Count - 1 Step +1
                 ' A row whose Request_XML is not well-formed XML throws here and ends the loop for
                 ' this group.
-                XMLAppSettings.LoadXml(Convert.ToString(tblRequestList.Rows(rwCounter)("Request_XML")))
+                xmlRequest.LoadXml(Convert.ToString(tblRequestList.Rows(rwCounter)("Request_XML")))
                 intRequestId = Convert.ToInt32(tblRequestList.Rows(rwCounter)("ID"))
                 iInterfaceMode = Convert.ToInt32(tblRequestList.Rows(rwCounter)("Interface_Mode"))
                 iIntegrationType = Convert.ToInt32(tblRequestList.Rows(rwCounter)("Integration_Type"))
@@ -419,34 +419,34 @@ Public Class clsRequestProcess
                 ' new connector object per row.
                 If iIntegrationType = 1 Then
                     Dim objclsXMLtransformation As New NBOIntegrationLib.clsXMLtransformation
-                    xmlTransformed = objclsXMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
+                    xmlTransformed = objclsXMLtransformation.RequesXmlTransformation(xmlRequest, iInterfaceMode, intRequestId)
                 ElseIf iIntegrationType = 3 Then
                     strCoreBankingSecureParam = Convert.ToString(tblRequestList.Rows(rwCounter)("CoreBankingSecureParam"))
                     strPrimaryIdentifierParam = Convert.ToString(tblRequestList.Rows(rwCounter)("PrimaryIdentifierParam"))
                     Dim objclsT24XMLtransformation As New T24Integration.clsT24XMLtransformation
-                    xmlTransformed = objclsT24XMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId, strCoreBankingSecureParam, strPrimaryIdentifierParam)
+                    xmlTransformed = objclsT24XMLtransformation.RequesXmlTransformation(xmlRequest, iInterfaceMode, intRequestId, strCoreBankingSecureParam, strPrimaryIdentifierParam)
                 ElseIf iIntegrationType = 4 Then
                     Dim objclsFundwareIntegration As New clsFundwareIntegration
-                    xmlTransformed = objclsFundwareIntegration.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
+                    xmlTransformed = objclsFundwareIntegration.RequesXmlTransformation(xmlRequest, iInterfaceMode, intRequestId)
                 ElseIf iIntegrationType = 6 Then
                     WriteLogFilethrd("ProcessRequest", "b4 clsFinacleXMLtransformation", iInterfaceMode.ToString, " b4 clsFinacleXMLtransformation : " + iInterfaceMode.ToString(), "", "", "")
                     strPrimaryIdentifierParam = Convert.ToString(tblRequestList.Rows(rwCounter)("PrimaryIdentifierParam"))
                     Dim objclsFinacleXMLtransformation As New clsFinacleXMLtransformation
-                    xmlTransformed = objclsFinacleXMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId, strPrimaryIdentifierParam)
+                    xmlTransformed = objclsFinacleXMLtransformation.RequesXmlTransformation(xmlRequest, iInterfaceMode, intRequestId, strPrimaryIdentifierParam)
                 ElseIf iIntegrationType = 7 Then
                     Dim objclsFinnacleWSXMLtransformation As New clsFinnacleWSXMLtransformation
-                    xmlTransformed = objclsFinnacleWSXMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
+                    xmlTransformed = objclsFinnacleWSXMLtransformation.RequesXmlTransformation(xmlRequest, iInterfaceMode, intRequestId)
                 ElseIf iIntegrationType = 9 Then
                     Dim objclsXMLtransformation As New NBOAMCIntegration.clsXMLtransformation
-                    xmlTransformed = objclsXMLtransformation.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
+                    xmlTransformed = objclsXMLtransformation.RequesXmlTransformation(xmlRequest, iInterfaceMode, intRequestId)
                 ElseIf iIntegrationType = 10 Then
                     strCoreBankingSecureParam = Convert.ToString(tblRequestList.Rows(rwCounter)("CoreBankingSecureParam"))
                     strPrimaryIdentifierParam = Convert.ToString(tblRequestList.Rows(rwCounter)("PrimaryIdentifierParam"))
                     Dim objclsXMLtransformationMilesPOC As New clsXMLtransformationMilesPOC
-                    xmlTransformed = objclsXMLtransformationMilesPOC.RequesXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId, strCoreBankingSecureParam, strPrimaryIdentifierParam)
+                    xmlTransformed = objclsXMLtransformationMilesPOC.RequesXmlTransformation(xmlRequest, iInterfaceMode, intRequestId, strCoreBankingSecureParam, strPrimaryIdentifierParam)
                 ElseIf iIntegrationType = 13 Then
                     Dim objclsSBIXMLtransformation As New SBIIntegration.clsXMLtransformation
-                    xmlTransformed = objclsSBIXMLtransformation.RequestXmlTransformation(XMLAppSettings, iInterfaceMode, intRequestId)
+                    xmlTransformed = objclsSBIXMLtransformation.RequestXmlTransformation(xmlRequest, iInterfaceMode, intRequestId)
                 Else
                     ' Any other type, for example 2, 5 or 8, is logged with the row's
                     ' Interface_Mode and ID and skipped, and the loop moves on to the next row.
