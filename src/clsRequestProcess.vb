@@ -290,13 +290,13 @@ Public Class clsRequestProcess
                                 ' Thread(AddressOf ProcessRequest) binds to the parameterized
                                 ' thread-start form. Start hands the group table to ProcessRequest
                                 ' as its argument.
-                                Dim SheduleReportThread1 As System.Threading.Thread = New System.Threading.Thread(AddressOf ProcessRequest)
-                                SheduleReportThread1.Priority = ThreadPriority.Highest
+                                Dim thrdGroup1 As System.Threading.Thread = New System.Threading.Thread(AddressOf ProcessRequest)
+                                thrdGroup1.Priority = ThreadPriority.Highest
                                 ' The name uses the group's first row, which has the lowest ID
                                 ' because of the ID sort. This needs at least one row in the
                                 ' group.
-                                SheduleReportThread1.Name = "SheduleReportThread" & tblget1.Rows(0)("ID")
-                                SheduleReportThread1.Start(tblget1)
+                                thrdGroup1.Name = "SheduleReportThread" & tblget1.Rows(0)("ID")
+                                thrdGroup1.Start(tblget1)
                             Next
                         Else
                             ' Logs the error row returned by the procedure; no thread is started
@@ -314,10 +314,10 @@ Public Class clsRequestProcess
                             dvGet = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom").ToString.Replace("'", "''") & "'", "ID", DataViewRowState.CurrentRows)
                             tblget = dvGet.ToTable()
                             WriteLogFilethrd("ProcessRun", "b4 ProcessRequest thread ", "", " b4 ProcessRequest thread Source : ", "", "", "")
-                            Dim SheduleReportThread As System.Threading.Thread = New System.Threading.Thread(AddressOf ProcessRequest)
-                            SheduleReportThread.Priority = ThreadPriority.Highest
-                            SheduleReportThread.Name = "SheduleReportThread" & tblget.Rows(0)("ID")
-                            SheduleReportThread.Start(tblget)
+                            Dim thrdGroup As System.Threading.Thread = New System.Threading.Thread(AddressOf ProcessRequest)
+                            thrdGroup.Priority = ThreadPriority.Highest
+                            thrdGroup.Name = "SheduleReportThread" & tblget.Rows(0)("ID")
+                            thrdGroup.Start(tblget)
                         Next
                     Else
                         WriteLogFilethrd("Middleware Service : ProcessstStart()", rsds.Tables(0).Rows(0)("ErrorNumber"), "", rsds.Tables(0).Rows(0)("ErrorMessage"), "", "", "")
@@ -333,10 +333,10 @@ Public Class clsRequestProcess
                         dvGet = New DataView(rsds.Tables(0), "Request_CreatedFrom = '" & rsds.Tables(1).Rows(index)("Request_CreatedFrom").ToString.Replace("'", "''") & "'", "ID", DataViewRowState.CurrentRows)
                         tblget = dvGet.ToTable()
                         WriteLogFilethrd("ProcessRun", "b4 ProcessRequest thread ", "", " b4 ProcessRequest thread Source : ", "", "", "")
-                        Dim SheduleReportThread As System.Threading.Thread = New System.Threading.Thread(AddressOf ProcessRequest)
-                        SheduleReportThread.Priority = ThreadPriority.Highest
-                        SheduleReportThread.Name = "SheduleReportThread" & tblget.Rows(0)("ID")
-                        SheduleReportThread.Start(tblget)
+                        Dim thrdGroup As System.Threading.Thread = New System.Threading.Thread(AddressOf ProcessRequest)
+                        thrdGroup.Priority = ThreadPriority.Highest
+                        thrdGroup.Name = "SheduleReportThread" & tblget.Rows(0)("ID")
+                        thrdGroup.Start(tblget)
                     Next
                 Else
                     WriteLogFilethrd("Middleware Service : ProcessstStart()", rsds.Tables(0).Rows(0)("ErrorNumber"), "", rsds.Tables(0).Rows(0)("ErrorMessage"), "", "", "")
