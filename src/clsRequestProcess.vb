@@ -172,7 +172,7 @@ Public Class clsRequestProcess
         Catch ex As Exception
             WriteLogFilethrd("ProcessStartWeb - IBANK CVL Init", ex.StackTrace, Err.Number, ex.Message + " Source : " + ex.Source, "", "", "")
         End Try
-        If strSecureKeyCVL.ToString() = String.Empty Then
+        If strSecureKeyCVL = String.Empty Then
             clsCVLStaticParameters.userName = ""
             clsCVLStaticParameters.password = ""
         Else
